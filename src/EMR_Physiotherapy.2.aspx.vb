@@ -157,7 +157,7 @@ Partial Class EMR_Physiotherapy
                     For i = 0 To proarr.Length - 1 Step 2
                         Dim prodto As New PhysiotherapyprocedureDto
                         prodto.pd_code = proarr(i)
-                        prodto.ph_remark = proarr(i + 1)
+                        prodto.ph_remark = If(i + 1 < proarr.Length, proarr(i + 1), "")
                         prodto.phydate = frmdate
                         prodto.times = 1
                         prodto.psn_slno = Val(DirectCast(rptr_load.Items(m).FindControl("hdnSessionCode"), HtmlControls.HtmlInputHidden).Value)

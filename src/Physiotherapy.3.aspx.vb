@@ -148,9 +148,8 @@ Partial Public Class EMR_Physiotherapy
                     temp = ""
                     htmltemp = ""
                     GF.ConvertToDate(DirectCast(.Items(i).FindControl("txtphydate"), System.Web.UI.HtmlControls.HtmlInputText).Value, valdate, "dd/MM/yyyy")
-                    ' Procedures are looked up by the physio code and that row's date, not by the
-                    ' detail code used above.
-                    dtprv = PhyScheduleBll.getprevprocedures(hidPhysioCode.Value, valdate, "")
+                    ' Procedures are looked up by the same detail code and that row's date.
+                    dtprv = PhyScheduleBll.getprevprocedures(hidphyDetCode.Value, valdate, "")
 
                     If dtprv.Rows.Count > 0 Then
 

@@ -8,6 +8,7 @@ Partial Class EMR_Physiotherapy
     Implements System.Web.SessionState.IRequiresSessionState
 
     Protected WithEvents Hidden1 As Global.System.Web.UI.HtmlControls.HtmlInputHidden
+    Protected WithEvents hdnHospHoliday As Global.System.Web.UI.HtmlControls.HtmlInputHidden
     Protected WithEvents divdiagnosis As Global.System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents upperslide As Global.System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents txtSDate As Global.System.Web.UI.HtmlControls.HtmlInputText
