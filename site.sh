@@ -13,7 +13,7 @@ cp "$here/src/bin/App.dll" "$here/src/bin/Stubs.dll" "$dir/bin/"
 cat "$here/src/App_Data/schema.sql" "$here/stubs/sample.sql" | sqlite3 "$dir/App_Data/physio.db"
 fport=$((port + 1000))
 cat > "$dir/nginx.conf" <<CONF
-daemon off; worker_processes 1; pid $dir/nginx.pid; error_log $dir/nginx-error.log;
+daemon off; master_process off; pid $dir/nginx.pid; error_log $dir/nginx-error.log;
 events { worker_connections 64; }
 http {
   include /etc/nginx/mime.types; access_log off;

@@ -144,13 +144,14 @@ Public Class Browser
         Return Html
     End Function
 
-    ''' <summary>Calls a page method with its paramData and gives back the "d" of the answer.</summary>
+    ''' <summary>Calls a page method with its paramData and gives back the "d" of the answer, an array as Object().</summary>
     Public Function PageMethod(ByVal name As String, ByVal paramData As Dictionary(Of String, String)) As Object
         Dim json As New JavaScriptSerializer()
         Dim body As New StringContent(json.Serialize(New Dictionary(Of String, Object) From {{"paramData", paramData}}), Encoding.UTF8, "application/json")
         Dim response As HttpResponseMessage = client.PostAsync("/EMR_Physiotherapy.aspx/" & name, body).Result
         response.EnsureSuccessStatusCode()
-        Return json.Deserialize(Of Dictionary(Of String, Object))(response.Content.ReadAsStringAsync().Result)("d")
+        Dim d As Object = json.Deserialize(Of Dictionary(Of String, Object))(response.Content.ReadAsStringAsync().Result)("d")
+        Return If(TypeOf d Is ArrayList, DirectCast(d, ArrayList).ToArray(), d)
     End Function
 
     Public Shared Function Fields(ByVal html As String) As Dictionary(Of String, String)
@@ -189,7 +190,7 @@ Public Class Browser
     End Function
 
     Public Function Tag(ByVal id As String) As String
-        Return Regex.Match(Html, "<[a-z]+\b[^>]*\sid=""" & id & """[^>]*>").Value
+        Return Regex.Match(Html, "<[a-z]+\b[^>]*\sid=""" & id & "[^""]*""[^>]*>").Value
     End Function
 
     ''' <summary>The dates of the generated or saved schedule rows, in order.</summary>
