@@ -4,7 +4,7 @@ Namespace Cylaza.Mediware.CAS.Domain
     ''' <summary>Physiotherapy requests, their diagnoses and their dated procedure rows.</summary>
     Public Class PhysiotherapyScheduleBLL
 
-        Private Const DateOnly As String = "strftime('%d/%m/%Y', {0})"
+        Private Const DayMonthYear As String = "strftime('%d/%m/%Y', {0})"
 
         Private Function Setting(ByVal name As String) As String
             Return Convert.ToString(DataAccess.Scalar("SELECT VALUE FROM SETTINGS WHERE NAME = @p0", name))
@@ -80,9 +80,9 @@ Namespace Cylaza.Mediware.CAS.Domain
 
         ''' <summary>One row a scheduled date of the request, in date order, as the schedule repeaters bind it.</summary>
         Public Function GetprevScheduledates(ByVal ptNo As String, ByVal physioCode As String) As DataTable
-            Return DataAccess.Query("SELECT " & String.Format(DateOnly, "s.PHY_DATE") & " AS PHYDATE, MAX(s.PSN_SLNO) AS PSN_SLNO, 1 AS SAVED, " &
-                                    String.Format(DateOnly, "r.PHY_STARTDATE") & " AS STARTDATE, " & String.Format(DateOnly, "r.PHY_ENDDATE") & " AS ENDDATE, " &
-                                    "MAX(s.PHY_RESULTSTATUS) AS PHY_RESULTSTATUS, COALESCE(" & String.Format(DateOnly, "MAX(s.PHY_STOPDATE)") & ", '') AS PHY_STOPDATE " &
+            Return DataAccess.Query("SELECT " & String.Format(DayMonthYear, "s.PHY_DATE") & " AS PHYDATE, MAX(s.PSN_SLNO) AS PSN_SLNO, 1 AS SAVED, " &
+                                    String.Format(DayMonthYear, "r.PHY_STARTDATE") & " AS STARTDATE, " & String.Format(DayMonthYear, "r.PHY_ENDDATE") & " AS ENDDATE, " &
+                                    "MAX(s.PHY_RESULTSTATUS) AS PHY_RESULTSTATUS, COALESCE(" & String.Format(DayMonthYear, "MAX(s.PHY_STOPDATE)") & ", '') AS PHY_STOPDATE " &
                                     "FROM PHY_SCHEDULE s JOIN PHY_REQUEST r ON r.PHYSIOCODE = s.PHYSIOCODE WHERE r.PT_NO = @p0 AND s.PHYSIOCODE = @p1 " &
                                     "GROUP BY date(s.PHY_DATE) ORDER BY date(s.PHY_DATE)", ptNo, physioCode)
         End Function
