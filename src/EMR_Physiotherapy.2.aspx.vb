@@ -131,7 +131,6 @@ Partial Class EMR_Physiotherapy
                     End If
                     objphyDto.DiagnosisDescript = diadesc
                     objdiagDto.diagremark = DirectCast(rptrdiagnosis.Items(dicnt).FindControl("txtdiagremark"), HtmlControls.HtmlInputText).Value
-                    objdiagDto.diagremark = objdiagDto.diagremark.Replace("'", "''")
                     phydiagnosislist.Add(objdiagDto)
                 End If
             Next
@@ -161,7 +160,6 @@ Partial Class EMR_Physiotherapy
                         prodto.phydate = frmdate
                         prodto.times = 1
                         prodto.psn_slno = Val(DirectCast(rptr_load.Items(m).FindControl("hdnSessionCode"), HtmlControls.HtmlInputHidden).Value)
-                        prodto.ph_remark = prodto.ph_remark.Replace("'", "''")
                         phyproclist.Add(prodto)
                     Next
                 Else

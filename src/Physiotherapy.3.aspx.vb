@@ -171,7 +171,7 @@ Partial Public Class EMR_Physiotherapy
                             htmltemp += "         <input type='hidden' id='hidcode' value='" & HttpUtility.HtmlEncode(Convert.ToString(row("pd_code"))) & "'>"
                             htmltemp += "     </td>"
                             htmltemp += "     <td style='width: 55%;'>"
-                            htmltemp += "         " & HttpUtility.HtmlEncode(Convert.ToString(row("phy_remarks"))) & "'"
+                            htmltemp += "         " & HttpUtility.HtmlEncode(Convert.ToString(row("phy_remarks")))
                             htmltemp += "     </td>"
                             htmltemp += "     <td style='width: 5%;'>"
                             htmltemp += "     </td>"

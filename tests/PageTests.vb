@@ -151,9 +151,13 @@ Public Class PageTests
         Dim code As Long = SaveNew(Browser.OpQuery)
         b.Open(Browser.OpQuery)
         Assert.Equal("Hot pack", b.Value("txtTreatments"))
-        b.PostBack("btSave", Changes("txtTreatments", "Stretching exercises"))
-        Assert.Contains("ShowSuccess('Updated Physiotherapy.')", b.Html)
+        For attempt As Integer = 1 To 2
+            b.PostBack("btSave", Changes("txtTreatments", "Stretching exercises", "rptrdiagnosis$ctl01$txtdiagremark", "patient's own", "rptr_load$ctl00$hdnplist", "PR01~don't rush~"))
+            Assert.Contains("ShowSuccess('Updated Physiotherapy.')", b.Html)
+        Next
         Assert.Equal("Stretching exercises", site.Db.Query("SELECT TREATMENT FROM PHY_REQUEST WHERE PHYSIOCODE = " & code).Rows(0)(0))
+        Assert.Equal("patient's own", site.Db.Query("SELECT DIAG_REMARK FROM PHY_REQUEST_DIAGNOSIS").Rows(0)(0))
+        Assert.Equal("don't rush", site.Db.Query("SELECT PHY_REMARKS FROM PHY_SCHEDULE WHERE date(PHY_DATE) = '2026-12-14'").Rows(0)(0))
         Assert.Equal(3, site.Db.Query("SELECT COUNT(*) FROM PHY_SCHEDULE WHERE PD_CODE = 'PR01'").Rows(0)(0))
 
         b.Open(Browser.OpQuery & "&CallFrom=RE")
@@ -183,8 +187,10 @@ Public Class PageTests
     <Fact>
     Public Sub LoadDetailsShowsAnEarlierRequestsDatesAndProcedures()
         Dim code As Long = SaveNew(Browser.OpQuery)
+        site.Db.Execute("UPDATE PHY_SCHEDULE SET PHY_REMARKS = 'slow'")
         b.Open(Browser.OpQuery.Replace("V001", "V002"))
         b.PostBack("btnLoadDetails", Changes("hidphyDetCode", code.ToString()))
+        Assert.Matches("slow\s*</td>", b.Html)
         Assert.Contains("LoadPhyDetails();", b.Html)
         Assert.Equal("14/12/2026", b.Value("rptr_loadDet_ctl00_txtphydate"))
         Assert.Equal("PR01~", b.Value("rptr_loadDet_ctl02_hdnplist"))
