@@ -10,6 +10,12 @@ function ShowError(title, msg) { $(function () { $('#divmsg').text(title + ': ' 
 function ShowSuccess(msg) { $(function () { $('#divmsg').text(msg).show(); }); }
 function ShowDialog() { $(function () { $('#divDialog').show(); }); }
 function dialogYes() { $('#confirm_value').val('Yes'); $('#divDialog').hide(); $('#btnNewReq').click(); }
+function changed() { $('#hdnchange').val('1'); }
+function readplist(row) {
+    var plist = '';
+    $('.divprlist tr', row).each(function () { if ($('#hidcode', this).length) plist += $('#hidcode', this).val() + '~' + $('#txtproremark', this).val() + '~'; });
+    $('.hdnplist,.hdnmix', row).val(plist); changed();
+}
 function hidecopyall() { $('.copyall').hide(); }
 function drawtable() {
     $('.schedrow').each(function (i) {
@@ -35,7 +41,7 @@ function pickProcedures(btn) {
                 mix += code + '~~' + $('#hidproc', this).val() + '~'; plist += code + '~~';
             });
             PageMethods.CreateProcedureTable({ pcode: '', pdate: $('.hdndate', row).val(), type: 'mix', mix: mix }, function (r) {
-                $('.divprlist', row).html(r && r[0] ? r[0] : ''); $('.hdnplist,.hdnmix', row).val(plist);
+                $('.divprlist', row).html(r && r[0] ? r[0] : ''); $('.hdnplist,.hdnmix', row).val(plist); changed();
             });
             $('#divProcPicker').hide();
         });
@@ -49,11 +55,8 @@ $(function () {
     $('#btndiagclose').click(function () { $('#divdiagnosis').hide(); });
     $('.treatment').click(function () { $('#txtTreatments').val(($('#txtTreatments').val() + ' ' + $(this).text()).trim()); });
     $('input[name=rbref]').change(function () { $('#txtrefdoc').prop('disabled', $('#rbnone').is(':checked')); });
-    $(document).on('change', '.schedrow #txtproremark', function () {
-        var row = $(this).closest('.schedrow'), plist = '';
-        $('.divprlist tr', row).each(function () { if ($('#hidcode', this).length) plist += $('#hidcode', this).val() + '~' + $('#txtproremark', this).val() + '~'; });
-        $('.hdnplist,.hdnmix', row).val(plist);
-    });
+    $(document).on('change', '.schedrow #txtproremark', function () { readplist($(this).closest('.schedrow')); });
+    $(document).on('click', '.schedrow #imgdel', function () { var row = $(this).closest('.schedrow'); $(this).closest('tr').remove(); readplist(row); });
 });
 </script>
 </head>
@@ -64,7 +67,7 @@ $(function () {
 <div id="divOverlaymsg" style="display:none;">A request by another doctor covers this visit.</div>
 <div id="divDialog" style="display:none;border:1px solid #888;padding:4px;">
   <div id="divNewRequest" runat="server"></div>
-  <input type="button" value="Yes" onclick="dialogYes();" /> <input type="button" value="No" onclick="$('#divDialog').hide();" />
+  <input type="button" value="Yes" onclick="dialogYes();" /> <input type="button" value="No" onclick="$('#divDialog').hide(); $('#confirm_value').val('');" />
 </div>
 <input type="hidden" id="confirm_value" runat="server" />
 <input type="hidden" id="hidDocCode" runat="server" />
@@ -125,9 +128,9 @@ $(function () {
       <td><input type="text" id="txtProcRemark" runat="server" /></td></tr>
   </ItemTemplate></asp:Repeater>
   </table>
-  <input type="button" id="btnGenerate" runat="server" value="Generate" />
-  <input type="button" id="btnClear" runat="server" value="Clear" />
-  <input type="button" class="copyall" value="Copy to all" onclick="var r = $('.schedrow').first(); $('.schedrow').each(function () { $('.hdnplist,.hdnmix', this).val($('.hdnplist', r).val()); $('.divprlist', this).html($('.divprlist', r).html()); });" />
+  <input type="button" id="btnGenerate" runat="server" value="Generate" onclick="changed();" />
+  <input type="button" id="btnClear" runat="server" value="Clear" onclick="changed();" />
+  <input type="button" class="copyall" value="Copy to all" onclick="changed(); var r = $('.schedrow').first(); $('.schedrow').each(function () { $('.hdnplist,.hdnmix', this).val($('.hdnplist', r).val()); $('.divprlist', this).html($('.divprlist', r).html()); });" />
   <table id="tblschedule">
   <asp:Repeater ID="rptr_load" runat="server"><ItemTemplate>
     <tr class="schedrow"><td class="slno"></td>
@@ -169,6 +172,7 @@ $(function () {
   <table>
   <asp:Repeater ID="rptr_ipload" runat="server"><ItemTemplate>
     <tr><td><%# Eval("PHYSIOCODE") %></td><td><input type="text" id="txtphydate" runat="server" /></td>
+      <td><input type="button" value="Load visit" onclick="$('#hdnPrevVscSlno').val('<%# Eval("VSC_SLNO") %>'); $('#btnLoaddata').click();" /></td>
       <td><asp:Repeater ID="rptr_ipschedule" runat="server"><ItemTemplate>
         <span><%# Eval("PHYDATE") %></span><input type="hidden" id="hdnresultstatus" runat="server" value='<%# Eval("PHY_RESULTSTATUS") %>' />
         <input type="hidden" id="hdnstopdate" runat="server" value='<%# Eval("PHY_STOPDATE") %>' />

@@ -202,7 +202,8 @@ Public Class PageTests
         SaveNew(Browser.OpQuery.Replace("V001", "V002"), "Stretching exercises")
         b.Open(Browser.OpQuery)
         Assert.Equal("", b.Value("txtTreatments"))
-        b.PostBack("btnLoaddata", Changes("hdnPrevVscSlno", "V002"))
+        Dim visit As String = Regex.Match(b.Html, "id=""rptr_ipload_ctl00_txtphydate.*?hdnPrevVscSlno'\)\.val\('([^']*)'", RegexOptions.Singleline).Groups(1).Value
+        b.PostBack("btnLoaddata", Changes("hdnPrevVscSlno", visit))
         Assert.Equal("Stretching exercises", b.Value("txtTreatments"))
         Assert.Equal(3, b.ScheduleDates().Length)
     End Sub
