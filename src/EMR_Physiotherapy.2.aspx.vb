@@ -377,11 +377,11 @@ Partial Class EMR_Physiotherapy
                         tabe = tabe + "<tbody>" ''begin of table body
                         tabe = tabe & "  <tr>"
                         tabe = tabe & "    <td style='width: 40%;'>"
-                        tabe = tabe & row("pdc_desc") & ""
+                        tabe = tabe & HttpUtility.HtmlEncode(Convert.ToString(row("pdc_desc"))) & ""
 
-                        tabe = tabe & "         <input type='hidden' id='hiddesc' value='" & row("pdc_desc") & "'>"
+                        tabe = tabe & "         <input type='hidden' id='hiddesc' value='" & HttpUtility.HtmlAttributeEncode(Convert.ToString(row("pdc_desc"))) & "'>"
 
-                        tabe = tabe & "         <input type='hidden' id='hidcode' value='" & row("pd_code") & "'>"
+                        tabe = tabe & "         <input type='hidden' id='hidcode' value='" & HttpUtility.HtmlAttributeEncode(Convert.ToString(row("pd_code"))) & "'>"
                         tabe = tabe & "     </td>"
                         tabe = tabe & "     <td style='width: 55%;'>"
                         tabe = tabe & "         <input type='text' maxlength='250' id='txtproremark' value='" & HttpUtility.HtmlAttributeEncode(Convert.ToString(row("phy_remarks"))) & "'>"

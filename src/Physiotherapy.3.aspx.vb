@@ -37,10 +37,10 @@ Partial Public Class EMR_Physiotherapy
                     ' unsaved.
                     hdnsaved = Val(DirectCast(oRptr.Items(i).FindControl("hdnsaved"), System.Web.UI.HtmlControls.HtmlInputHidden).Value)
                     ' A new request counts as overlapping when its start or end date falls inside
-                    ' the saved range, ends included. For example, saved 05/03–10/03 and new
+                    ' the saved range, ends included, or encloses it. For example, saved 05/03–10/03 and new
                     ' 08/03–15/03 overlap because 08/03 is inside. Rows whose saved flag is zero
                     ' are never treated as overlapping.
-                    If (((ssdate >= sd And ssdate <= ed) Or (edate >= sd And edate <= ed))) And hdnsaved > 0 Then
+                    If (((ssdate >= sd And ssdate <= ed) Or (edate >= sd And edate <= ed) Or (ssdate < sd And edate > ed))) And hdnsaved > 0 Then
                         ' This is a two-postback handshake. An empty confirm value shows the
                         ' dialog and sets "N", so the "Yes" test below fails and the handler exits
                         ' without adding anything. The request goes ahead only when the value

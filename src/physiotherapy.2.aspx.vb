@@ -141,7 +141,7 @@ Partial Class EMR_Physiotherapy
                     ' on data(x + 1) or data(x + 2), and the whole call returns "".
                     For x As Integer = 0 To data.Length - 1 Step 2 + 1
                         drmix = dtprevresult.NewRow
-                        drmix("physiotherapy_procedure") = paramData("mix")
+                        drmix("physiotherapy_procedure") = data(x) & "~" & data(x + 1)
                         drmix("pd_code") = data(x)
                         drmix("phy_remarks") = data(x + 1)
                         drmix("pdc_desc") = data(x + 2)
@@ -166,13 +166,13 @@ Partial Class EMR_Physiotherapy
                             blnskip = True
                             Exit For
                         End If
-                        ' The checks are ordered. Within status "Y", a non-null PRC_CANCEL is
+                        ' The checks are ordered. Within status "Y", a PRC_CANCEL of "Y" is
                         ' tested before ResultEntered, then a continue date. Only after that come
                         ' stopped ("C" with a stop date), continued ("N" with a continue date),
                         ' plain "N", and everything else.
                         If dr1("PHY_RESULTSTATUS") = "Y" Then
 
-                            If Not IsDBNull(dr1("PRC_CANCEL")) Then
+                            If Not IsDBNull(dr1("PRC_CANCEL")) AndAlso dr1("PRC_CANCEL") = "Y" Then
                                 If dr1("PRC_CANCEL") = "Y" Then
                                     ' Apostrophes in remarks are removed rather than encoded, so
                                     ' the shown remark can differ from the stored one. Rows with

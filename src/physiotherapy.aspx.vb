@@ -234,7 +234,7 @@ Partial Class EMR_Physiotherapy
                 Loop
                 CRUD_HTML = CRUD_HTML & "</tbody>"
             Else
-                CRUD_HTML = CRUD_HTML & "<tr><td colspan=8>No data available in table</td></tr>"
+                CRUD_HTML = CRUD_HTML & "<table id='tblphysiotherapylist' class='CommonTable dataTable' width='100%' border='0' cellspacing='0' ><tr><td colspan=8>No data available in table</td></tr>"
             End If
             CRUD_HTML = CRUD_HTML & "</table>"
             LoadList = CRUD_HTML

@@ -149,8 +149,10 @@ Public Class PageTests
     <Fact>
     Public Sub UpdateAndRescheduleASavedRequest()
         Dim code As Long = SaveNew(Browser.OpQuery)
+        site.Db.Execute("UPDATE PHY_PROCEDURE SET PDC_DESC = 'Ultrasound <i>''deep''</i>' WHERE PD_CODE = 'PR01'")
         b.Open(Browser.OpQuery)
         Assert.Equal("Hot pack", b.Value("txtTreatments"))
+        Assert.DoesNotContain("<i>", b.Html)
         For attempt As Integer = 1 To 2
             b.PostBack("btSave", Changes("txtTreatments", "Stretching exercises", "rptrdiagnosis$ctl01$txtdiagremark", "patient's own", "rptr_load$ctl00$hdnplist", "PR01~don't rush~"))
             Assert.Contains("ShowSuccess('Updated Physiotherapy.')", b.Html)
@@ -173,13 +175,13 @@ Public Class PageTests
         Assert.Equal("2026-12-10", CDate(site.Db.Query("SELECT ADMISSION_DATE FROM PHY_REQUEST").Rows(0)(0)).ToString("yyyy-MM-dd"))
         b.Open(Browser.IpQuery)
         Assert.NotEqual("", b.Tag("btnNewReq"))
-        b.PostBack("btnNewReq", Changes("txtSDate", "15/12/2026", "txtEDate", "17/12/2026"))
+        b.PostBack("btnNewReq", Changes("txtSDate", "13/12/2026", "txtEDate", "17/12/2026"))
         Assert.Contains("ShowDialog();", b.Html)
         Assert.Contains("Already schedule in the selected date. Do you want to continue?", b.Html)
         Assert.Equal("N", b.Value("confirm_value"))
         b.PostBack("btnNewReq", Changes("confirm_value", "Yes"))
         Assert.Equal("", b.Value("hidPhysioCode"))
-        Assert.Equal({"15/12/2026", "16/12/2026", "17/12/2026"}, b.ScheduleDates())
+        Assert.Equal({"13/12/2026", "14/12/2026", "15/12/2026", "16/12/2026", "17/12/2026"}, b.ScheduleDates())
         b.PostBack("btSave", Changes("txtEndDate", "3"))
         Assert.Equal(2, site.Db.Count("PHY_REQUEST"))
     End Sub
@@ -235,10 +237,11 @@ Public Class PageTests
         Assert.Contains("Ultrasound therapy", saved(0))
         Assert.Contains("imgdel", saved(0))
         Assert.Equal("PR01", saved(1))
-        site.Db.Execute("UPDATE PHY_SCHEDULE SET PHY_RESULTSTATUS = 'Y', RESULT_ENTERED = '2026-12-14 10:00:00' WHERE date(PHY_DATE) = '2026-12-14'")
+        site.Db.Execute("UPDATE PHY_SCHEDULE SET PHY_RESULTSTATUS = 'Y', PRC_CANCEL = 'N', RESULT_ENTERED = '2026-12-14 10:00:00' WHERE date(PHY_DATE) = '2026-12-14'")
         Assert.Contains("imgcompleted", b.PageMethod("CreateProcedureTable", Changes("pcode", code.ToString(), "pdate", "14/12/2026", "type", "IP"))(0))
         Dim mix As Object() = b.PageMethod("CreateProcedureTable", Changes("pcode", "", "pdate", "14/12/2026", "type", "mix", "mix", "PR01~r1~Ultrasound therapy~PR02~~Interferential therapy~"))
         Assert.Equal(2, Regex.Matches(mix(0), "id='hidcode'").Count)
+        Assert.Equal("PR01~r1~PR02", mix(1))
         Assert.Equal({Nothing, Nothing, Nothing}, b.PageMethod("CreateProcedureTable", Changes("pcode", code.ToString(), "pdate", "2026-12-14", "type", "OP")))
     End Sub
 
