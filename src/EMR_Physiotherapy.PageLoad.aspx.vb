@@ -78,7 +78,6 @@ Partial Class EMR_Physiotherapy
             Dim objPhysioschedule As New PhysiotherapyScheduleBLL
             Dim dtResultcheck As New DataTable
             Dim dtHospHoliday As New DataTable
-            Dim HospHoliday As Boolean = False
             Dim sdate As DateTime = Nothing
             Dim oGenFunction As New Cylaza.Mediware.CAS.Core.GenFunction
             txtSDate.Value = DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)

@@ -16,17 +16,13 @@ Partial Class EMR_Physiotherapy
     <WebMethod()>
     Public Shared Function LoadProcedure(ByVal paramData As Dictionary(Of String, String)) As String
         Dim objPhysiotherapySchBLL As New PhysiotherapyScheduleBLL
-        Dim str, nm As String
+        Dim str As String
         Dim strmain As String = ""
         Dim dtprevresult As New DataTable
         Dim genclass As New GenFunction
-        Dim timenow As DateTime
-        Dim timepr As New DateTime
-        Dim times As String
         Dim prvvno As String = ""
         Dim ptno As String = ""
         Dim docode As String = ""
-        Dim str1 As String
         Dim slno As Integer = 0
         Try
             ' Only the inpatient list gets a search box above the table.
@@ -42,20 +38,20 @@ Partial Class EMR_Physiotherapy
             ' Indexing paramData throws KeyNotFoundException if visitslno, ptno, docode or OPIP is
             ' absent. That exception is caught and yields "".
             If Not paramData("visitslno") = "" Then
-                prvvno = paramData("visitslno").ToString.Trim
+                prvvno = paramData("visitslno").Trim
             End If
             If Not paramData("ptno") = "" Then
-                ptno = paramData("ptno").ToString.Trim
+                ptno = paramData("ptno").Trim
             End If
             If Not paramData("docode") = "" Then
-                docode = paramData("docode").ToString.Trim
+                docode = paramData("docode").Trim
             End If
             ' OP procedures are looked up by patient and visit. IP procedures are looked up by
             ' docode alone. Any other OPIP value leaves the table with only its header and
             ' buttons.
-            If paramData("OPIP").ToString.Trim = "OP" Then
+            If paramData("OPIP").Trim = "OP" Then
                 dtprevresult = objPhysiotherapySchBLL.Loadprocedures(ptno, prvvno)
-            ElseIf paramData("OPIP").ToString.Trim = "IP" Then
+            ElseIf paramData("OPIP").Trim = "IP" Then
                 dtprevresult = objPhysiotherapySchBLL.Loadproceduresip(docode, "")
 
             End If
@@ -92,10 +88,7 @@ Partial Class EMR_Physiotherapy
         Dim dtprevresult As New DataTable
         Dim genclass As New GenFunction
         Dim timenow As DateTime
-        Dim timepr As New DateTime
-        Dim times As String
         Dim prvvno As String = ""
-        Dim ptno As String = ""
         Dim nm As String = ""
         Dim str1 As Object
         Dim slno As Integer = 0
@@ -107,18 +100,17 @@ Partial Class EMR_Physiotherapy
 
         Try
             If Not paramData("pcode") = "" Then
-                prvvno = paramData("pcode").ToString.Trim
+                prvvno = paramData("pcode").Trim
             End If
             ' The date is read day first. If pdate does not parse, nothing is fetched or built and
             ' str(0) and str(1) stay Nothing.
             If genclass.ConvertToDate(paramData("pdate"), timenow, "dd/MM/yyyy") Then
-                timepr = timenow
                 ' OP and IP make the same call. Any other type builds the rows from the
                 ' "~"-separated mix parameter instead.
                 If paramData("type") = "OP" Then
-                    dtprevresult = objPhysiotherapySchBLL.getprevprocedures(prvvno, timepr, "")
+                    dtprevresult = objPhysiotherapySchBLL.getprevprocedures(prvvno, timenow, "")
                 ElseIf paramData("type") = "IP" Then
-                    dtprevresult = objPhysiotherapySchBLL.getprevprocedures(prvvno, timepr, "")
+                    dtprevresult = objPhysiotherapySchBLL.getprevprocedures(prvvno, timenow, "")
                 Else
                     dtprevresult.Columns.Add("physiotherapy_procedure")
                     dtprevresult.Columns.Add("pdc_desc")

@@ -45,12 +45,10 @@ Partial Class EMR_Physiotherapy
                     Return False
                 End If
             End If
-            Dim retno As Integer
             Dim retdt As String
             Dim endDt As Date
 
             If txtEndDate.Value <> "" Then
-                retno = Convert.ToInt32(txtEndDate.Value)
                 objGF.ConvertToDate(DirectCast(rptr_load.Items(rptr_load.Items.Count - 1).FindControl("hdndate"), HtmlControls.HtmlInputHidden).Value.Trim, objphyDto.PhysioEndDate, "dd/MM/yyyy")
 
                 endDt = objphyDto.PhysioEndDate
@@ -140,10 +138,6 @@ Partial Class EMR_Physiotherapy
                     Dim pro As String
                     Dim proarr() As String
                     pro = DirectCast(rptr_load.Items(m).FindControl("hdnplist"), HtmlControls.HtmlInputHidden).Value
-                    If (objGF.ConvertToDate(DirectCast(rptr_load.Items(m).FindControl("hdndate"), HtmlControls.HtmlInputHidden).Value.Trim(), frmdate, "dd/MM/yyyy")) Then
-
-
-                    End If
                     If objGF.ConvertToDate(DirectCast(rptr_load.Items(m).FindControl("hdndate"), HtmlControls.HtmlInputHidden).Value.Trim(), frmdate, "dd/MM/yyyy") Then
 
                     End If
@@ -167,7 +161,6 @@ Partial Class EMR_Physiotherapy
                         Dim prodto As New PhysiotherapyprocedureDto
                         objGF.ConvertToDate(DirectCast(rptr_load.Items(m).FindControl("hdndate"), HtmlControls.HtmlInputHidden).Value.Trim(), tdate, "dd/MM/yyyy")
                         prodto.pd_code = "."
-                        prodto.pd_code = prodto.pd_code.Trim
                         prodto.ph_remark = ""
                         prodto.phydate = tdate
                         prodto.times = 1
@@ -178,7 +171,6 @@ Partial Class EMR_Physiotherapy
                         Dim prodto As New PhysiotherapyprocedureDto
                         objGF.ConvertToDate(DirectCast(rptr_load.Items(m).FindControl("hdndate"), HtmlControls.HtmlInputHidden).Value.Trim(), datestatus, "dd/MM/yyyy")
                         prodto.pd_code = "."
-                        prodto.pd_code = prodto.pd_code.Trim
                         prodto.ph_remark = ""
                         prodto.phydate = datestatus
                         prodto.times = 1
@@ -191,12 +183,11 @@ Partial Class EMR_Physiotherapy
             objphyDto.PhysioEndDate = endDt
 
             Dim ModuleCode As String = ""
-            Dim slno As String = ""
             Dim opd_fromTime As Date
             Dim objOPDto As Core.OpConsultDto = New Core.OpConsultDto()
             Dim objOpconsultData As DataTable = New DataTable()
             If Request("Cmodule") = "WE" Then
-                ModuleCode = Request("Cmodule").ToString()
+                ModuleCode = Request("Cmodule")
                 If Not objGF.ConvertToDate(Request("VisitDate"), opd_fromTime, "dd/MM/yyyy") Then
                     Return False
                 End If
@@ -216,7 +207,7 @@ Partial Class EMR_Physiotherapy
                 End If
 
             ElseIf Request("Cmodule") = "WI" Then
-                ModuleCode = Request("Cmodule").ToString()
+                ModuleCode = Request("Cmodule")
                 If Not objGF.ConvertToDate(Request("admitdate"), opd_fromTime, "dd/MM/yyyy") Then
                     Return False
                 End If

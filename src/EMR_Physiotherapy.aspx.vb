@@ -43,7 +43,7 @@ Partial Public Class EMR_Physiotherapy
             ' loaded below overwrites this selection.
             pCode = objphysioscheduleBLL.getdefaultphysiodoc()
             If pCode <> "" Then
-                Me.dpPhysioTherapist.SelectedValue = objphysioscheduleBLL.getdefaultphysiodoc()
+                Me.dpPhysioTherapist.SelectedValue = pCode
             End If
             Me.btnNewReq.Visible = False
             If Request("OPIP") = "OP" Then
@@ -245,9 +245,8 @@ Partial Public Class EMR_Physiotherapy
     ''' stop date. The box is never re-enabled here. rptr_ipload must already be bound.
     ''' </summary>
     Public Function disabledate() As Boolean
-        Dim rpt As New Repeater()
-        Dim txt As New System.Web.UI.HtmlControls.HtmlInputText()
-        Dim img As HtmlImage = New HtmlImage()
+        Dim rpt As Repeater
+        Dim txt As HtmlInputText
         Dim rowCounter As Integer
         Dim prowCounter As Integer
         Dim rowcount As Integer
