@@ -87,8 +87,8 @@ Partial Class EMR_Physiotherapy
         Dim strmain As String = ""
         Dim dtprevresult As New DataTable
         Dim genclass As New GenFunction
-        Dim timenow As DateTime
-        Dim prvvno As String = ""
+        Dim procdate As DateTime
+        Dim physiocode As String = ""
         Dim nm As String = ""
         Dim str1 As Object
         Dim slno As Integer = 0
@@ -100,17 +100,17 @@ Partial Class EMR_Physiotherapy
 
         Try
             If Not paramData("pcode") = "" Then
-                prvvno = paramData("pcode").Trim
+                physiocode = paramData("pcode").Trim
             End If
             ' The date is read day first. If pdate does not parse, nothing is fetched or built and
             ' str(0) and str(1) stay Nothing.
-            If genclass.ConvertToDate(paramData("pdate"), timenow, "dd/MM/yyyy") Then
+            If genclass.ConvertToDate(paramData("pdate"), procdate, "dd/MM/yyyy") Then
                 ' OP and IP make the same call. Any other type builds the rows from the
                 ' "~"-separated mix parameter instead.
                 If paramData("type") = "OP" Then
-                    dtprevresult = objPhysiotherapySchBLL.getprevprocedures(prvvno, timenow, "")
+                    dtprevresult = objPhysiotherapySchBLL.getprevprocedures(physiocode, procdate, "")
                 ElseIf paramData("type") = "IP" Then
-                    dtprevresult = objPhysiotherapySchBLL.getprevprocedures(prvvno, timenow, "")
+                    dtprevresult = objPhysiotherapySchBLL.getprevprocedures(physiocode, procdate, "")
                 Else
                     dtprevresult.Columns.Add("physiotherapy_procedure")
                     dtprevresult.Columns.Add("pdc_desc")
@@ -127,11 +127,11 @@ Partial Class EMR_Physiotherapy
                     mix = mix.TrimEnd("~")
                     data = mix.Split("~")
                     Dim drmix As DataRow
-                    ' Each procedure takes three consecutive fields: code, remarks and description
-                    ' (Step 2 + 1 is 3). "P1~r1~D1~P2~r2~D2" gives 6 fields and rows at x = 0 and
-                    ' 3. A count that is not a multiple of three throws IndexOutOfRangeException
-                    ' on data(x + 1) or data(x + 2), and the whole call returns "".
-                    For x As Integer = 0 To data.Length - 1 Step 2 + 1
+                    ' Each procedure takes three consecutive fields: code, remarks and description.
+                    ' "P1~r1~D1~P2~r2~D2" gives 6 fields and rows at x = 0 and 3. A count that is
+                    ' not a multiple of three throws IndexOutOfRangeException on data(x + 1) or
+                    ' data(x + 2), and the whole call returns "".
+                    For x As Integer = 0 To data.Length - 1 Step 3
                         drmix = dtprevresult.NewRow
                         drmix("physiotherapy_procedure") = data(x) & "~" & data(x + 1)
                         drmix("pd_code") = data(x)

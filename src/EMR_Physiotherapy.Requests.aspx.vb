@@ -11,7 +11,7 @@ Partial Public Class EMR_Physiotherapy
     Protected WithEvents confirm_value As Global.System.Web.UI.HtmlControls.HtmlInputHidden
     Protected WithEvents divNewRequest As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
-#Region "Procedure Details Save"
+#Region "New Request"
 
     Protected Sub btnNewReq_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnNewReq.ServerClick
         Dim GF As New GenFunction

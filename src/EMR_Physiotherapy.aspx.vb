@@ -250,7 +250,7 @@ Partial Public Class EMR_Physiotherapy
         Dim rowCounter As Integer
         Dim prowCounter As Integer
         Dim rowcount As Integer
-        Dim txtckecked As String
+        Dim resultstatus As String
         Dim stoptxt As String
         Try
             For rowCounter = 0 To rptr_ipload.Items.Count - 1
@@ -263,12 +263,12 @@ Partial Public Class EMR_Physiotherapy
                 rowcount = 0
 
                 For prowCounter = 0 To rpt.Items.Count - 1
-                    txtckecked = CType(rpt.Items.Item(prowCounter).FindControl("hdnresultstatus"), HtmlInputHidden).Value
+                    resultstatus = CType(rpt.Items.Item(prowCounter).FindControl("hdnresultstatus"), HtmlInputHidden).Value
                     stoptxt = CType(rpt.Items.Item(prowCounter).FindControl("hdnstopdate"), HtmlInputHidden).Value
 
                     ' Or evaluates both sides, so every session must have both hidden fields even
                     ' when the result is already "Y".
-                    If (txtckecked.Trim = "Y" Or stoptxt.Trim <> "") Then
+                    If (resultstatus.Trim = "Y" Or stoptxt.Trim <> "") Then
                         rowcount = rowcount + 1
                     End If
 
