@@ -165,14 +165,12 @@ Partial Class EMR_Physiotherapy
                         If dr1("PHY_RESULTSTATUS") = "Y" Then
 
                             If Not IsDBNull(dr1("PRC_CANCEL")) AndAlso dr1("PRC_CANCEL") = "Y" Then
-                                If dr1("PRC_CANCEL") = "Y" Then
-                                    ' Apostrophes in remarks are removed rather than encoded, so
-                                    ' the shown remark can differ from the stored one. Rows with
-                                    ' status "Y" show the remark disabled only when cancelled or
-                                    ' when a result is entered.
-                                    strmain = strmain & "<tr><td style='width:40%;'>" & Enc(dr1("PDC_DESC")) & "<input type='hidden' id='hiddesc' value='" & Enc(dr1("PDC_DESC")) & "'/><input type='hidden' id='hidcode' runat='server' value='" & Enc(dr1("PD_CODE")) & "'/></td><td style='width:50%;'><input type='text' runat='server' maxlength='250' disabled id='txtproremark' value='" & Enc(dr1("phy_remarks").ToString.Replace("'", "")) & "'/></td>"
-                                    strmain &= "<td><div id='deldiv'><img id='imgcancelled' src='../img/Rejected.png' alt='Result entered' title='Result Cancelled'></div></td>"
-                                End If
+                                ' Apostrophes in remarks are removed rather than encoded, so
+                                ' the shown remark can differ from the stored one. Rows with
+                                ' status "Y" show the remark disabled only when cancelled or
+                                ' when a result is entered.
+                                strmain = strmain & "<tr><td style='width:40%;'>" & Enc(dr1("PDC_DESC")) & "<input type='hidden' id='hiddesc' value='" & Enc(dr1("PDC_DESC")) & "'/><input type='hidden' id='hidcode' runat='server' value='" & Enc(dr1("PD_CODE")) & "'/></td><td style='width:50%;'><input type='text' runat='server' maxlength='250' disabled id='txtproremark' value='" & Enc(dr1("phy_remarks").ToString.Replace("'", "")) & "'/></td>"
+                                strmain &= "<td><div id='deldiv'><img id='imgcancelled' src='../img/Rejected.png' alt='Result entered' title='Result Cancelled'></div></td>"
                             ElseIf Not IsDBNull(dr1("ResultEntered")) Then
                                 strmain = strmain & "<tr><td style='width:40%;'>" & Enc(dr1("PDC_DESC")) & "<input type='hidden' id='hiddesc' value='" & Enc(dr1("PDC_DESC")) & "'/><input type='hidden' id='hidcode' runat='server' value='" & Enc(dr1("PD_CODE")) & "'/></td><td style='width:50%;'><input type='text' runat='server' maxlength='250' disabled id='txtproremark' value='" & Enc(dr1("phy_remarks").ToString.Replace("'", "")) & "'/></td>"
                                 strmain &= "<td><div id='deldiv'><img id='imgcompleted' src='../img/ConfirmGreen.png' alt='Result entered' title='Result entered'></div></td>"
