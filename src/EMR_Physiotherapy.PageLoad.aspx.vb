@@ -214,9 +214,9 @@ Partial Class EMR_Physiotherapy
                 noofday = Convert.ToInt32(paramData("noofday"))
             End If
 
+            CRUD_HTML = "<table id='tblphysiotherapylist' class='CommonTable dataTable' width='100%' border='0' cellspacing='0' >"
             If noofday > 0 Then
                 dateto = [cdate].AddDays(noofday)
-                CRUD_HTML = "<table id='tblphysiotherapylist' class='CommonTable dataTable' width='100%' border='0' cellspacing='0' >"
                 CRUD_HTML = CRUD_HTML & "<thead><tr><th style='width: 10%;'>Sl#</th><th style='width: 20%;'>Date</th><th style='width: 20%;'>Procedure</th><th style='width: 20%;'>Remarks</th><th style='width: 20%;'></th>"
                 CRUD_HTML = CRUD_HTML & "<th style='display:none;'>HiidenFields</th></tr></thead>"
                 CRUD_HTML = CRUD_HTML & "<tbody>"
@@ -233,7 +233,7 @@ Partial Class EMR_Physiotherapy
                 Loop
                 CRUD_HTML = CRUD_HTML & "</tbody>"
             Else
-                CRUD_HTML = CRUD_HTML & "<table id='tblphysiotherapylist' class='CommonTable dataTable' width='100%' border='0' cellspacing='0' ><tr><td colspan=8>No data available in table</td></tr>"
+                CRUD_HTML = CRUD_HTML & "<tr><td colspan=8>No data available in table</td></tr>"
             End If
             CRUD_HTML = CRUD_HTML & "</table>"
             LoadList = CRUD_HTML
