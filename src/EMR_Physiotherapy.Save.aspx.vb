@@ -368,7 +368,7 @@ Partial Class EMR_Physiotherapy
                         tabe = tabe + "<tbody>" ''begin of table body
                         tabe = tabe & "  <tr>"
                         tabe = tabe & "    <td style='width: 40%;'>"
-                        tabe = tabe & HttpUtility.HtmlEncode(Convert.ToString(row("pdc_desc"))) & ""
+                        tabe = tabe & Enc(row("pdc_desc")) & ""
 
                         tabe = tabe & "         <input type='hidden' id='hiddesc' value='" & HttpUtility.HtmlAttributeEncode(Convert.ToString(row("pdc_desc"))) & "'>"
 
